@@ -20,7 +20,7 @@ Public Class rfcomm
         If nsOpen Then
             CloseService()
         Else
-            If threadRunning Then threadStop = True
+            threadStop = True
         End If
         Do While threadRunning
             Application.DoEvents()
