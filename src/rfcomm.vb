@@ -98,6 +98,8 @@ Public Class rfcomm
                         End If
                     End If
                 Catch
+                    ns.Close()
+                    nsOpen = False
                 End Try
             End If
         End While
