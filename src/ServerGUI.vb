@@ -128,9 +128,9 @@ Public Class ServerGUI
     End Sub
 
     ''' <summary>
-    ''' Injects two sample blocks through the normal receive path. It waits until the first block is
-    ''' taken, because the second assignment would otherwise overwrite it. It does not wait for the
-    ''' second block.
+    ''' Injects two sample blocks through the normal receive path. While the receive thread runs, it
+    ''' waits until the first block is taken, because the second assignment would otherwise overwrite
+    ''' it. It does not wait for the second block.
     ''' </summary>
     Public Sub DebugTestMsg()
         Dim s As String
@@ -139,7 +139,7 @@ Public Class ServerGUI
         s &= "[Connect ""MFT Emulator 4321 987654321""]" & vbCrLf
         s &= "[/BLob]" & vbCrLf
         rfcommClass.dataInjection = s
-        Do Until rfcommClass.dataInjection = ""
+        Do Until rfcommClass.dataInjection = "" Or Not rfcommClass.threadRunning
             Application.DoEvents()
         Loop
 
