@@ -53,7 +53,7 @@ Public Class ipc
     ''' </summary>
     Sub sendMsg(ByVal msg() As Byte)
         Dim success As Boolean
-        Dim f As FileStream
+        Dim f As FileStream = Nothing
         Do Until success
             Try
                 f = File.Open(Me.ipcPath & "ipcout.txt", FileMode.Append)
@@ -61,6 +61,7 @@ Public Class ipc
                 f.Close()
                 success = True
             Catch ex As Exception
+                If f IsNot Nothing Then f.Close()
                 Application.DoEvents()
                 success = False 'File is locked
             End Try
