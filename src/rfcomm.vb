@@ -71,7 +71,6 @@ Public Class rfcomm
             ' Injected text goes out as if it had been received, ASCII-encoded. It is cleared
             ' before the event so that a caller waiting for "" can continue.
             If dataInjection <> "" Then
-                ReDim bt(Len(dataInjection))
                 bt = Text.Encoding.ASCII.GetBytes(dataInjection)
                 dataInjection = ""
                 RaiseEvent DataReceived(bt)
