@@ -143,7 +143,6 @@ Public Class ServerGUI
             Application.DoEvents()
         Loop
 
-        s = ""
         s = "[BLob ""1.00""]" & vbCrLf
         s &= "[ORIGIN ""MFT Emulator 4321 987654321""]" & vbCrLf
         s &= "[DESCRIPTIVE_VAR ""VOLTAGE=250""]" & vbCrLf
