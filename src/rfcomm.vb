@@ -56,15 +56,15 @@ Public Class rfcomm
         threadRunning = True
         Dim bt() As Byte
         Dim blength As Long
-        Dim i As Double
+        Dim waitStart As Double
         While Not threadStop
             If Not nsOpen Then
-                ' Idle wait of about 0.1 s. Timer counts seconds since midnight, so the "Timer <
-                ' i" test ends the wait if it wraps around.
-                i = Microsoft.VisualBasic.Timer
+                ' Idle wait of about 0.1 s. Timer counts seconds since midnight, so the
+                ' "Timer < waitStart" test ends the wait if it wraps around.
+                waitStart = Microsoft.VisualBasic.Timer
                 Do
                     Application.DoEvents()
-                Loop Until Microsoft.VisualBasic.Timer < i Or Microsoft.VisualBasic.Timer > i + 0.1
+                Loop Until Microsoft.VisualBasic.Timer < waitStart Or Microsoft.VisualBasic.Timer > waitStart + 0.1
             Else
                 Application.DoEvents() 'Temporary bad hack
             End If
